@@ -11,5 +11,7 @@ Partial Public Class ContScriptEditor
 
     End Sub
 
+    Public Property Path As String
+
 End Class
 End Namespace

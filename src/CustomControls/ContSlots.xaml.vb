@@ -98,5 +98,40 @@ Partial Public Class ContSlots
 
     End Sub
 
+    Private _bytSlotCount As Byte
+    Private _blnUnloaded As Boolean
+
+    Private Sub ContSlots_Unloaded() Handles Me.Unloaded
+        _blnUnloaded = True
+    End Sub
+
+    Private Async Sub PollSlots(objItems As ItemCollection)
+
+        Do Until _blnUnloaded
+            For Each objItem As ListItem In objItems
+                Dim objReqSlotData As New PkReqSlotData(objItem.Slot)
+                Await CtcService.LoconetService.TxPacket(objReqSlotData)
+                Dim objRdWrSlotData = TryCast(objReqSlotData.RxPacket, PkRdWrSlotData)
+                objItem.Reply = If(objRdWrSlotData Is Nothing, "no reply", BitConverter.ToString(objRdWrSlotData.Data))
+            Next
+            objItems.Refresh()
+            Await Task.Delay(1000)
+        Loop
+
+    End Sub
+
+    Private Class ListItem
+        Friend ReadOnly Slot As Byte
+        Friend Reply As String
+
+        Friend Sub New(bytSlot As Byte)
+            Slot = bytSlot
+        End Sub
+
+        Public Overrides Function ToString() As String
+            Return "Slot " & Slot & ": " & Reply
+        End Function
+    End Class
+
 End Class
 End Namespace

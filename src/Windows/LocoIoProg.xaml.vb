@@ -132,5 +132,46 @@ Partial Public Class LocoIoProg
 
     End Sub
 
+    Public Class LvPortConfig
+        Implements ComponentModel.INotifyPropertyChanged
+
+        Public Property PortConfig As PkLocoIO.PortConfig
+        Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
+        Public Sub NotifyConfigChanged()
+            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(NameOf(PortConfig)))
+        End Sub
+    End Class
+
+    Private ReadOnly _objLvPortConfigs As LvPortConfig() = Enumerable.Range(1, 16).Select(Function(i) New LvPortConfig With {.PortConfig = New PkLocoIO.PortConfig With {.Port = CByte(i)}}).ToArray()
+
+    Private Sub LocoIoProg_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
+        LvPortConfigs.ItemsSource = _objLvPortConfigs
+    End Sub
+
+    Private Sub RebuildPropertyGridSelectedObjects()
+        PropertyGrid.SelectedObjects = LvPortConfigs.SelectedItems.Cast(Of LvPortConfig)().Select(Function(o) o.PortConfig).ToArray()
+    End Sub
+
+    Private Function DeviceAdrIsValid() As Boolean
+        Return AdrIsValid(DeviceAdr, "address")
+    End Function
+
+    Private Function DeviceSubAdrIsValid() As Boolean
+        Return AdrIsValid(DeviceSubAdr, "sub-address")
+    End Function
+
+    Private Function AdrIsValid(txtAdr As TextBox, strName As String) As Boolean
+        Dim bytAdr As Byte
+        If Byte.TryParse(txtAdr.Text, bytAdr) AndAlso bytAdr >= 1 AndAlso bytAdr <= 127 Then Return True
+        MessageBox.Show(Me, "The device " & strName & " must be a whole number from 1 to 127.", Title, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+        txtAdr.Focus()
+        Return False
+    End Function
+
+    Private Sub RefreshPorts(objPacket As PkLocoIO)
+        If objPacket IsNot Nothing Then ReadPortConfigs()
+    End Sub
+
 End Class
 End Namespace

@@ -15,16 +15,7 @@ Namespace Windows
         ''' every other path tears down the layout and returns True.
         ''' </summary>
         Private Async Function ContinueMainWinClosing() As Task(Of Boolean)
-            CommitAllScriptEdits() 'write any outstanding edit control changes
-
-            If My.Application.LayoutIsDirty Then
-                Select Case MessageBox.Show(Me, "Save changes to this layout?", My.Application.Name, MessageBoxButton.YesNoCancel, MessageBoxImage.Warning, MessageBoxResult.Yes)
-                    ' Choosing No falls through and discards the changes.
-                    Case MessageBoxResult.Yes : SaveLayout()
-                    Case MessageBoxResult.Cancel : Return False
-                End Select
-            End If
-            CloseAllContents()
+            If Not SaveChangesAndCloseContents() Then Return False
 
             Application.DoEvents() 'let any pending UI events be handled before stopping
 
@@ -99,6 +90,107 @@ Namespace Windows
                                 & Environment.NewLine & "Collisions Count: " & (CInt(pkPeer.Data(6)) << 16 Or CInt(pkPeer.Data(7)) << 8 Or pkPeer.Data(8)),
                                 "LocoBuffer Report", MessageBoxButton.OK, MessageBoxImage.Information)
             End If
+        End Sub
+
+#End Region
+
+#Region "Contents"
+
+        Private _blnClosing As Boolean
+
+        Private Async Sub Main_Closing(sender As Object, e As ComponentModel.CancelEventArgs) Handles Me.Closing
+            If _blnClosing Then Return
+            e.Cancel = True
+            If Await ContinueMainWinClosing() Then
+                _blnClosing = True
+                Close()
+            End If
+        End Sub
+
+        Private Sub Main_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+            LoadLayout(If(My.Settings.LoadLastFile AndAlso File.Exists(My.Settings.LastFileUsed), My.Settings.LastFileUsed, Nothing))
+        End Sub
+
+        Private Sub CommitAllScriptEdits()
+            For Each edCodeEdit In OwnedWindows.OfType(Of CodeEdit)()
+                edCodeEdit.Commit()
+            Next
+        End Sub
+
+        Private Sub CloseAllContents()
+            Tabs.Items.Clear()
+            For Each edCodeEdit In OwnedWindows.OfType(Of CodeEdit)().ToList()
+                edCodeEdit.Close()
+            Next
+        End Sub
+
+        Private Sub EditLayout()
+            Call New CodeEdit With {.Owner = Me}.Show()
+        End Sub
+
+        Private Sub ShowSlots()
+            Tabs.SelectedIndex = Tabs.Items.Add(New TabItem With {.Header = "Slots", .Content = New CustomControls.ContSlots})
+        End Sub
+
+        Private Sub ShowLocoIoProg()
+            Call New LocoIoProg With {.Owner = Me}.Show()
+        End Sub
+
+        Private Sub ShowOptions()
+            Call New Options With {.Owner = Me}.ShowDialog()
+        End Sub
+
+        Private Sub SetAppMode()
+            If MnuOperationMode.IsChecked Then
+                My.Application.AppMode = AppMode.Operation
+                CtcService.Start()
+                SpeechRecService.Start()
+            Else
+                My.Application.AppMode = AppMode.Design
+                SpeechRecService.Stop()
+                CtcService.Stop()
+            End If
+        End Sub
+
+#End Region
+
+#Region "Layout Files"
+
+        Private Function SaveChangesAndCloseContents() As Boolean
+            CommitAllScriptEdits() 'write any outstanding edit control changes
+
+            If My.Application.LayoutIsDirty Then
+                Select Case MessageBox.Show(Me, "Save changes to this layout?", My.Application.Name, MessageBoxButton.YesNoCancel, MessageBoxImage.Warning, MessageBoxResult.Yes)
+                    ' Choosing No falls through and discards the changes.
+                    Case MessageBoxResult.Yes : SaveLayout()
+                    Case MessageBoxResult.Cancel : Return False
+                End Select
+            End If
+            CloseAllContents()
+            Return True
+        End Function
+
+        Private Async Function UnLoadLayout() As Task(Of Boolean)
+            If Not SaveChangesAndCloseContents() Then Return False
+            Await CtcService.DisposeLayout()
+            Return True
+        End Function
+
+        Friend Sub LoadLayout(strFileName As String)
+            CtcService.LoadLayout(strFileName)
+            My.Settings.LastFileUsed = strFileName
+            My.Application.LayoutIsDirty = False
+        End Sub
+
+        Friend Sub SaveLayout()
+            CommitAllScriptEdits()
+            If My.Settings.LastFileUsed = Nothing Then
+                Dim dlgSave As New System.Windows.Forms.SaveFileDialog With {.DefaultExt = "rra", .Filter = "Railroad Automation Files (*.rra)|*.rra|All Files (*.*)|*.*"}
+                If dlgSave.ShowDialog <> System.Windows.Forms.DialogResult.OK Then Return
+                My.Settings.LastFileUsed = dlgSave.FileName
+            End If
+            CtcService.SaveLayout(My.Settings.LastFileUsed, SerializationContent.Layout)
+            My.Application.LayoutIsDirty = False
         End Sub
 
 #End Region

@@ -85,5 +85,9 @@ Namespace Windows
 
         End Sub
 
+        Private Sub Options_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
+            PropertyGrid.SelectedObject = New PgOptions
+        End Sub
+
     End Class
 End Namespace

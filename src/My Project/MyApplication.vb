@@ -1,0 +1,10 @@
+Namespace My
+    <HideModuleName>
+    Module MyWpfExtension
+        Friend ReadOnly Property Application As Application
+            Get
+                Return CType(Global.System.Windows.Application.Current, Application)
+            End Get
+        End Property
+    End Module
+End Namespace
