@@ -176,9 +176,9 @@ Namespace RRAutoLib.Loconet
         ' The simulated command station's option switches (index = switch number) and its slots.
         Private ReadOnly _objOps(64) As SwitchState
         Private ReadOnly _bytSlots As Byte()() = Enumerable.Range(0, 128).Select(Function(i) New Byte(9) {}).ToArray()
-        ' The simulated LocoBuffer: firmware version nibbles and its error counters.
+        ' The simulated LocoBuffer: firmware version nibbles and its error counters, high byte first.
         Private ReadOnly _bytVersion As Byte() = {&H10, &H0}
-        Private ReadOnly _intBadFrames, _intCollisions As Integer
+        Private ReadOnly _bytBadFrames(2), _bytCollisions(2) As Byte
         ' LocoIO boards by address * 256 + sub-address, each made when first addressed.
         Private ReadOnly _objBoards As New Dictionary(Of Integer, LocoIOBoard)
 
@@ -194,8 +194,7 @@ Namespace RRAutoLib.Loconet
                     If bytSlot = 127 Then Return New PkComStatOps With {.CommandStationOps = CType(_objOps.Clone(), SwitchState())}
                     Return New PkRdWrSlotData With {.Data = CType(_bytSlots(bytSlot).Clone(), Byte())}
                 Case TypeOf pk Is PkBusy
-                    Return New PkPeerXfer With {.Data = {0, _bytVersion(0), CByte(_intBadFrames >> 16 And &HFF), CByte(_intBadFrames >> 8 And &HFF), CByte(_intBadFrames And &HFF),
-                                                         _bytVersion(1), CByte(_intCollisions >> 16 And &HFF), CByte(_intCollisions >> 8 And &HFF), CByte(_intCollisions And &HFF)}}
+                    Return New PkPeerXfer With {.Data = New Byte() {0, _bytVersion(0)}.Concat(_bytBadFrames).Append(_bytVersion(1)).Concat(_bytCollisions).ToArray()}
                 Case TypeOf pk Is PkLocoIO
                     Dim pkIO = DirectCast(pk, PkLocoIO)
                     Dim objBoard As LocoIOBoard = Nothing
